@@ -11,6 +11,7 @@ Public Module CacheExtensions
     ''' <param name="key">The key of the value to get.</param>
     ''' <param name="acquire">Function to load item if it's not in the cache yet</param>
     ''' <returns>The value associated with the specified key.</returns>
+    <System.Runtime.CompilerServices.Extension>
     Public Function [Get](Of T)(cacheManager As ICacheManager, key As String, acquire As Func(Of T)) As T
         Return [Get](cacheManager, key, 60, acquire)
     End Function
@@ -24,6 +25,7 @@ Public Module CacheExtensions
     ''' <param name="acquire">Function to load item if it's not in the cache yet.</param>
     ''' <param name="cacheTime">Cache time in minutes (if 0, value will be never cached)</param>
     ''' <returns>The value associated with the specified key.</returns>
+    <System.Runtime.CompilerServices.Extension>
     Public Function [Get](Of T)(cacheManager As ICacheManager, key As String, cacheTime As Integer, acquire As Func(Of T)) As T
         If cacheManager.IsSet(key) Then
             Return cacheManager.[Get](Of T)(key)

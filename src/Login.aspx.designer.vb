@@ -20,7 +20,7 @@ Partial Public Class Login
     '''Auto-generated field.
     '''To modify move field declaration from designer file to code-behind file.
     '''</remarks>
-    Protected WithEvents header As Global.ommobile.Header
+    Protected header As Global.ommobile.Header
 
     '''<summary>
     '''footer control.

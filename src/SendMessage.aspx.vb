@@ -101,7 +101,7 @@ Public Class SendMessage
             imgFormat = Imaging.ImageFormat.Gif
             ContentType = "image/gif"
             ' The pictures are looked up in an "images" folder beside this page.
-            Dim imgPath = IO.Path.Combine(Server.MapPath("."), String.Format("images\{0}", imgUrl))
+            Dim imgPath = IO.Path.Combine(Server.MapPath("."), "images", imgUrl)
             img = Image.FromFile(imgPath)
         End If
         img.Save(Response.OutputStream, imgFormat)

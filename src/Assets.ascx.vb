@@ -1,0 +1,4 @@
+Public Class Assets
+    Inherits System.Web.UI.UserControl
+
+End Class

@@ -1,0 +1,1 @@
+<%@ Page Language="vb" AutoEventWireup="false" CodeBehind="SendMessage.aspx.vb" Inherits="ommobile.SendMessage" %>
