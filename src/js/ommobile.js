@@ -15,8 +15,9 @@ var WEBACTION = {
     init: function () {
         $("a[href^='#chat-window-']").click(function (event) {
             event.preventDefault();
-            var name = this.getAttribute("href").split("?")[0].substring(1),
-                user = UserCollection.users[parseInt(this.getAttribute("href").split("index=")[1], 10) - 1],
+            var href = this.getAttribute("href"),
+                name = href.split("?")[0].substring(1),
+                user = UserCollection.users[parseInt(href.split("index=")[1], 10) - 1],
                 win = $("#" + name);
             if (win.length === 0) {
                 win = $("<div class='chat-window ui-body ui-body-a'><h3></h3><div class='chat-log'></div>" +
