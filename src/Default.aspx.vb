@@ -135,7 +135,7 @@ Public Class _Default
 
         Dim image = String.Format("<img src='images/{0}' />", icon)
 
-        Me._lists.AppendFormat("<a href={0}>" + image + "<h3 " & IIf(u.GroupName = "Offline Users", " class='offline-user' ", String.Empty) & ">{1}" & IIf(u.UserStatus <> "", "&nbsp;(" + HttpUtility.HtmlEncode(u.UserStatus) + ")&nbsp;", String.Empty) & "</h3>", userurl, HttpUtility.HtmlEncode(u.DisplayName))
+        Me._lists.AppendFormat("<a href={0}>" + image + "<h3 " & IIf(u.GroupName = "Offline Users", " class='offline-user' ", String.Empty) & ">{1}" & IIf(u.UserStatus <> "", "&nbsp;({2})&nbsp;", String.Empty) & "</h3>", userurl, HttpUtility.HtmlEncode(u.DisplayName), HttpUtility.HtmlEncode(u.UserStatus))
 
         Me._lists.AppendFormat("<p class='pstatus' userkey=""{0}"">", IIf(u.PersonalStatus <> "", HttpUtility.HtmlEncode(u.PersonalStatus), String.Empty))
         Me._lists.Append("</p></a></li>")

@@ -112,6 +112,9 @@ Partial Public Class Login
 
                 oAUTH.Values.Add("OMMOBILEBROUSERNAME", user)
                 oAUTH.Values.Add("OMMOBILEBROPASSWORD", oCrypt.encrypt(pass))
+                oAUTH.HttpOnly = True
+                oAUTH.Secure = Request.IsSecureConnection
+                oAUTH.Expires = DateTime.Now.AddDays(30)
                 Response.Cookies.Add(oAUTH)
 
             End If

@@ -104,9 +104,12 @@ Public Class SendMessage
             Dim imgPath = IO.Path.Combine(Server.MapPath("."), "images", imgUrl)
             img = Image.FromFile(imgPath)
         End If
-        img.Save(Response.OutputStream, imgFormat)
-        Response.ContentType = ContentType
-        img.Dispose()
+        Try
+            img.Save(Response.OutputStream, imgFormat)
+            Response.ContentType = ContentType
+        Finally
+            img.Dispose()
+        End Try
     End Sub
     Private Sub SendNoOperation()
         Dim session As String = Convert.ToString(Request.Item("sessionkey"))
@@ -135,7 +138,7 @@ Public Class SendMessage
         If ImageData Is Nothing Then Return
         Try
 
-            Using fs As New System.IO.FileStream(FilePath, System.IO.FileMode.OpenOrCreate, IO.FileAccess.Write)
+            Using fs As New System.IO.FileStream(FilePath, System.IO.FileMode.Create, IO.FileAccess.Write)
 
                 Using bw = New System.IO.BinaryWriter(fs)
                     bw.Write(ImageData)

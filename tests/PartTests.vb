@@ -32,13 +32,15 @@ Public Class PartTests
     End Sub
 
     <Fact>
-    Public Sub ConvertBytesToImageFile_WritesTheBytes_AndNullDataLeavesTheFile()
+    Public Sub ConvertBytesToImageFile_WritesTheBytes_NullDataLeavesTheFile_AndShorterDataReplacesIt()
         Dim path = IO.Path.GetTempFileName()
         Dim page As New SendMessage()
         page.ConvertBytesToImageFile(New Byte() {1, 2, 3}, path)
         Assert.Equal(New Byte() {1, 2, 3}, IO.File.ReadAllBytes(path))
         page.ConvertBytesToImageFile(Nothing, path)
         Assert.Equal(New Byte() {1, 2, 3}, IO.File.ReadAllBytes(path))
+        page.ConvertBytesToImageFile(New Byte() {4}, path)
+        Assert.Equal(New Byte() {4}, IO.File.ReadAllBytes(path))
         IO.File.Delete(path)
     End Sub
 End Class
