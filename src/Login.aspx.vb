@@ -48,9 +48,9 @@ Partial Public Class Login
             End If
 
 
-            Dim Url As New StringBuilder
+            Dim html As New StringBuilder
 
-            Dim horizontal As New StringBuilder
+            Dim hiddenFields As New StringBuilder
 
             Dim action As String = "Login.aspx"
 
@@ -63,7 +63,7 @@ Partial Public Class Login
 
                         Dim type = loginobj.[GetType]()
                         For Each info As System.Reflection.PropertyInfo In type.GetProperties()
-                            horizontal.AppendFormat("<input type=hidden name=""{0}"" value=""{1}"" />", HttpUtility.HtmlEncode(info.Name), HttpUtility.HtmlEncode(info.GetValue(loginobj, Nothing)))
+                            hiddenFields.AppendFormat("<input type=hidden name=""{0}"" value=""{1}"" />", HttpUtility.HtmlEncode(info.Name), HttpUtility.HtmlEncode(info.GetValue(loginobj, Nothing)))
                         Next
 
                         action = "Default.aspx"
@@ -77,16 +77,16 @@ Partial Public Class Login
             End If
 
             If Not String.IsNullOrEmpty(Me._ErrorMessage) Then
-                horizontal.AppendFormat("<input type=hidden name=""{0}"" value=""{1}"" />", "error", HttpUtility.HtmlEncode(Me._ErrorMessage))
+                hiddenFields.AppendFormat("<input type=hidden name=""{0}"" value=""{1}"" />", "error", HttpUtility.HtmlEncode(Me._ErrorMessage))
             End If
 
 
-            Url.AppendFormat("<html><body><form id=""f"" name=""f"" action=""{0}"" method=""post"">", action)
-            Url.Append(horizontal.ToString())
+            html.AppendFormat("<html><body><form id=""f"" name=""f"" action=""{0}"" method=""post"">", action)
+            html.Append(hiddenFields.ToString())
 
-            Url.Append("</form>")
-            Url.Append("<script>document.getElementById(""f"").submit();</script>")
-            Response.Write(Url.ToString())
+            html.Append("</form>")
+            html.Append("<script>document.getElementById(""f"").submit();</script>")
+            Response.Write(html.ToString())
             Response.End()
 
         End If 'end issubmit
