@@ -9,16 +9,7 @@ Public Class Header
         If Not String.IsNullOrEmpty(Request("AccessToken")) Then
             Dim AccessToken As String = Request("AccessToken")
 
-            Dim data As Object = New With {
-                 .AccessToken = AccessToken,
-                 .DisplayName = Request("DisplayName"),
-                 .UserKey = Request("UserKey"),
-                 .GroupName = Request("GroupName"),
-                 .Gender = Request("Gender"),
-                 .UserStatus = String.Empty
-                }
-
-            Me.litName.Text = "&nbsp;-&nbsp;" & HttpUtility.HtmlEncode(data.DisplayName)
+            Me.litName.Text = "&nbsp;-&nbsp;" & HttpUtility.HtmlEncode(Request("DisplayName"))
             Me.litLogout.Text = "<a href=""Logout.aspx?sessionkey=" + HttpUtility.HtmlEncode(HttpUtility.UrlEncode(AccessToken)) & """ data-role=""button"" data-theme=""a"" data-ajax=""false"">Logout</a>"
         End If
 

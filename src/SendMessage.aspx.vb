@@ -143,7 +143,6 @@ Public Class SendMessage
                 Using bw = New System.IO.BinaryWriter(fs)
                     bw.Write(ImageData)
                     bw.Flush()
-                    fs.Dispose()
                 End Using
 
             End Using
@@ -181,7 +180,7 @@ Public Class SendMessage
                     ur = Split(user, "~")
                     If ur.Length >= 1 Then
                         user = ur(0)
-                        offline = IIf(ur(1) = "Offline Users", True, False)
+                        offline = (ur(1) = "Offline Users")
                         If Not String.IsNullOrEmpty(ur(0)) Then
 
                             Select Case userType
@@ -209,7 +208,7 @@ Public Class SendMessage
         End If
     End Sub
     Private Sub SendStatus(type As LS_MODE)
-        Dim Session As String = Convert.ToString(Request.Item("sessionkey")), From As String = Convert.ToString(Request.Item("from")), Status As String = Convert.ToString(Request.Item("status"))
+        Dim Session As String = Convert.ToString(Request.Item("sessionkey")), Status As String = Convert.ToString(Request.Item("status"))
         OM.LSPro.SendMessage(Session, type, Status)
     End Sub
     Private Sub SendGUserRemoveMessage()
@@ -260,17 +259,13 @@ Public Class SendMessage
         Next
     End Sub
     Private Sub Logout()
-        Dim k As String = OM.LSPro.Logout(Request.Item("sessionkey"))
-        WriteContent(k)
+        WriteContent(OM.LSPro.Logout(Request.Item("sessionkey")))
     End Sub
     Private Sub GetOnlineUsers()
-        Dim g = OM.LSPro.GetOnlineUsers(Request.Item("sessionkey"))
-
-        WriteContent(JsonSerialize(g))
+        WriteContent(JsonSerialize(OM.LSPro.GetOnlineUsers(Request.Item("sessionkey"))))
     End Sub
     Private Sub GetOfflineUsers()
-        Dim g = OM.LSPro.GetOfflineUsers(Request.Item("sessionkey"))
-        WriteContent(JsonSerialize(g))
+        WriteContent(JsonSerialize(OM.LSPro.GetOfflineUsers(Request.Item("sessionkey"))))
     End Sub
     Private Sub SendInviteMessage(type As LS_MODE)
         Dim gck = Request.Item("groupchatkey")
