@@ -16,17 +16,17 @@ Public Class MemoryCacheManager
         Return DirectCast(Cache(key), T)
     End Function
 
-    Public Sub [Set](key As String, data As [Object], cacheTime As Integer) Implements ICacheManager.Set
+    Public Sub [Set](key As String, data As Object, cacheTime As Integer) Implements ICacheManager.Set
         If data Is Nothing Then
             Return
         End If
-        Dim [policy] = New CacheItemPolicy()
-        [policy].AbsoluteExpiration = DateTime.Now + TimeSpan.FromMinutes(cacheTime)
-        Cache.Add(New CacheItem(key, data), [policy])
+        Dim policy = New CacheItemPolicy()
+        policy.AbsoluteExpiration = DateTime.Now + TimeSpan.FromMinutes(cacheTime)
+        Cache.Add(New CacheItem(key, data), policy)
     End Sub
 
     Public Function IsSet(key As String) As Boolean Implements ICacheManager.IsSet
-        Return (Cache.Contains(key))
+        Return Cache.Contains(key)
     End Function
 
     Public Sub Remove(key As String) Implements ICacheManager.Remove
