@@ -216,15 +216,15 @@ Public Class SendMessage
         Dim Target() As String = Split(UserList, "|")
         Dim Session As String = Convert.ToString(Request.Item("sessionkey"))
         Dim Key As String = Convert.ToString(Request.Item("gckey"))
-        Dim users() As String = Split(Convert.ToString(Request.Item("removeusers")), "|")
+        Dim removedUsers() As String = Split(Convert.ToString(Request.Item("removeusers")), "|")
         ' One message goes out for each pair of recipient and removed user, so 3 recipients and 2
         ' removed users make 6 messages. Empty entries from stray pipes are skipped.
         For Each user As String In Target
             If Not String.IsNullOrEmpty(user) Then
 
-                For Each usr As String In users
-                    If Not String.IsNullOrEmpty(usr) Then
-                        OM.LSPro.SendMessage(Session, OM.Commands.LS_MODE.GroupUserRemove, user, usr, Key, "")
+                For Each removedUser As String In removedUsers
+                    If Not String.IsNullOrEmpty(removedUser) Then
+                        OM.LSPro.SendMessage(Session, OM.Commands.LS_MODE.GroupUserRemove, user, removedUser, Key, "")
                     End If
                 Next
             End If
